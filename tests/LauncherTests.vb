@@ -43,7 +43,7 @@ Public Class LauncherTests
     ' Replaces RunDll32's stand-in with one that takes a while and then says what it was given.
     Private Sub SlowRunDll32()
         Dim script As String = Path.Combine(PathFolder, "RunDll32.exe")
-        File.WriteAllText(script, "#!/bin/sh" & vbLf & "sleep 4" & vbLf & "echo ""RunDll32 done: $*""" & vbLf)
+        File.WriteAllText(script, "#!/bin/sh" & vbLf & "sleep 5" & vbLf & "echo ""RunDll32 done: $*""" & vbLf)
         Process.Start("chmod", "+x """ & script & """").WaitForExit()
     End Sub
 
@@ -91,9 +91,13 @@ Public Class LauncherTests
         File.Delete(Path.Combine(GameFolder, "Dofus.exe"))
         Dim cache As String = MakeCache("appdata", "MyGame")
         Dim program As Process = Start()
-        Dim box As String = XDoTool("search --sync --name ^Erreur$")
+        Dim box As String = XDoTool("search --sync --onlyvisible --name ^Erreur$")
         Assert.NotEqual("", box)
-        XDoTool("windowfocus --sync " & box & " key Return")
+        ' The box may take a moment to take keys: press OK again until the program ends.
+        For press As Integer = 1 To 10
+            XDoTool("windowfocus --sync " & box & " key Return")
+            If program.WaitForExit(2000) Then Exit For
+        Next
         Assert.Equal("", Finish(program))
         Assert.Equal(CacheNames, Names(cache))
     End Sub
