@@ -60,8 +60,9 @@ Public Class LauncherTests
     ' Waits for the program to end by itself and returns what it and the programs it started printed.
     Private Shared Function Finish(ByVal program As Process) As String
         Dim output = program.StandardOutput.ReadToEndAsync()
-        If Not program.WaitForExit(30000) Then program.Kill()
-        Assert.True(program.HasExited AndAlso output.Wait(10000), "the program did not end by itself")
+        Dim ended As Boolean = program.WaitForExit(30000)
+        If Not ended Then program.Kill()
+        Assert.True(ended AndAlso output.Wait(10000), "the program did not end by itself")
         Return output.Result
     End Function
 
