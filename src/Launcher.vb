@@ -128,6 +128,7 @@ Public Class Launcher
         End If
 
         Shell("Dofus.exe")
-        Me.Close()
+        ' DoWork runs on the worker's thread: the form is closed on its own (UI) thread.
+        Me.Invoke(New MethodInvoker(AddressOf Me.Close))
     End Sub
 End Class
