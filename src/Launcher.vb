@@ -59,7 +59,7 @@ Public Class Launcher
         Return CurrentPath
     End Function
 
-    Private Sub BackgroundWorker1_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles myWorker.DoWork
+    Private Sub myWorker_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles myWorker.DoWork
         Try
             ' Shell returns the new process id, so the wait below can start. If that process has
             ' already exited, GetProcessById throws, and the empty Catch lets the cleanup go on.
