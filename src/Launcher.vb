@@ -81,7 +81,7 @@ Public Class Launcher
                 If (My.Computer.FileSystem.DirectoryExists(scaningFolder)) Then
 
                     Dim DofusTempCacheFolder As String
-                    Dim CheckingCurrentPathExsit As String
+                    Dim CacheFileName As String
 
                     For Each randomcachefolder As String In My.Computer.FileSystem.GetDirectories(scaningFolder)
                         ' The game's folder is the last segment of the current directory, with
@@ -90,10 +90,10 @@ Public Class Launcher
                         If (My.Computer.FileSystem.DirectoryExists(DofusTempCacheFolder)) Then
                             ' Delete ALL DofusCacheFiles '
                             For Each CacheFile As String In My.Computer.FileSystem.GetFiles(DofusTempCacheFolder)
-                                CheckingCurrentPathExsit = GetName_OfPath(CacheFile)
+                                CacheFileName = GetName_OfPath(CacheFile)
                                 ' ".sol" may appear anywhere in the name. "ANKLANGSO_fr.sol" is
                                 ' deleted, but "ANKXTRASO.txt" is kept.
-                                If (CheckingCurrentPathExsit.Contains(ConstantAKCache) Or CheckingCurrentPathExsit.Contains(ConstantAKLang)) And CheckingCurrentPathExsit.Contains(ExtCacheFiles) Then File.Delete(CacheFile)
+                                If (CacheFileName.Contains(ConstantAKCache) Or CacheFileName.Contains(ConstantAKLang)) And CacheFileName.Contains(ExtCacheFiles) Then File.Delete(CacheFile)
                             Next
                         End If
                     Next
@@ -111,15 +111,15 @@ Public Class Launcher
                 scaningFolder = storageFolder & "\localhost"
                 If (My.Computer.FileSystem.DirectoryExists(scaningFolder)) Then
                     Dim DofusTempCacheFolder As String
-                    Dim CheckingCurrentPathExsit As String
+                    Dim CacheFileName As String
 
                     For Each randomcachefolder As String In My.Computer.FileSystem.GetDirectories(scaningFolder)
                         DofusTempCacheFolder = randomcachefolder & "\" & GetName_OfPath(System.Environment.CurrentDirectory) & "\" & loaderFolderName
                         If (My.Computer.FileSystem.DirectoryExists(DofusTempCacheFolder)) Then
                             ' Delete ALL DofusCacheFiles '
                             For Each CacheFile As String In My.Computer.FileSystem.GetFiles(DofusTempCacheFolder)
-                                CheckingCurrentPathExsit = GetName_OfPath(CacheFile)
-                                If (CheckingCurrentPathExsit.Contains(ConstantAKCache) Or CheckingCurrentPathExsit.Contains(ConstantAKLang)) And CheckingCurrentPathExsit.Contains(ExtCacheFiles) Then File.Delete(CacheFile)
+                                CacheFileName = GetName_OfPath(CacheFile)
+                                If (CacheFileName.Contains(ConstantAKCache) Or CacheFileName.Contains(ConstantAKLang)) And CacheFileName.Contains(ExtCacheFiles) Then File.Delete(CacheFile)
                             Next
                         End If
                     Next
