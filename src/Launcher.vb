@@ -26,15 +26,11 @@ Public Class Launcher
         Dim FoldersName() As String
         Dim CurrentPath As String = System.Environment.CurrentDirectory
         If CurrentPath.Contains("/") Then
-            Dim RNumberArrey As Integer
             FoldersName = CurrentPath.Split("/")
-            RNumberArrey = FoldersName.Length - 2
-            Return FoldersName.GetValue(RNumberArrey)
+            Return FoldersName(FoldersName.Length - 2)
         ElseIf CurrentPath.Contains("\") Then
-            Dim RNumberArrey As Integer
             FoldersName = CurrentPath.Split("\")
-            RNumberArrey = FoldersName.Length - 2
-            Return FoldersName.GetValue(RNumberArrey)
+            Return FoldersName(FoldersName.Length - 2)
         End If
         Return CurrentPath
     End Function
@@ -46,15 +42,11 @@ Public Class Launcher
     Private Function GetName_OfPath(ByVal CurrentPath As String) As String
         Dim FoldersName() As String
         If (CurrentPath.Contains("/")) Then
-            Dim RNumberArrey As Integer
             FoldersName = CurrentPath.Split("/")
-            RNumberArrey = FoldersName.Length - 1
-            Return FoldersName.GetValue(RNumberArrey)
+            Return FoldersName(FoldersName.Length - 1)
         ElseIf CurrentPath.Contains("\") Then
-            Dim RNumberArrey As Integer
             FoldersName = CurrentPath.Split("\")
-            RNumberArrey = FoldersName.Length - 1
-            Return FoldersName.GetValue(RNumberArrey)
+            Return FoldersName(FoldersName.Length - 1)
         End If
         Return CurrentPath
     End Function
